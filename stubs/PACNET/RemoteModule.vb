@@ -34,7 +34,7 @@ Friend NotInheritable Class RemoteModule
     Private address As Integer
     Friend ReadOnly Channels As Channel() = {New Channel, New Channel, New Channel, New Channel,
                                              New Channel, New Channel, New Channel, New Channel}
-    Friend Saved As Channel() = Array.ConvertAll(Channels, Function(c) c.Copy())
+    Friend Saved As Channel()
 
     ' The module at slot on the port of hPort, or Nothing with the last error set.
     Friend Shared Function Find(ByVal hPort As IntPtr, ByVal slot As Integer) As RemoteModule
