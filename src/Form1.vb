@@ -7,7 +7,7 @@ Public Class Form1
 
     ''' <summary>
     ''' One start flag per channel, 1 for started and 0 for stopped. This is the state last sent to
-    ''' the module, and it is shared by all instances of the form.
+    ''' or read from the module, and it is shared by all instances of the form.
     ''' </summary>
     Private Shared pwmStartBit As Byte() = New Byte(7) {}
     Private Shared Byactivated As Boolean = False
@@ -19,6 +19,8 @@ Public Class Form1
         Dim port As String = "COM" + txtPort.Text + ":," + txtBaudrate.Text
 
 
+        ' A port that is still open is closed first, so that its handle is not lost.
+        UART.Close(hPort)
         hPort = UART.Open(port)
 
 
@@ -34,6 +36,8 @@ Public Class Form1
 
     Private Sub btnClose_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnClose.Click
         UART.Close(hPort)
+        ' The closed handle is not kept, so that Open COM does not close it a second time.
+        hPort = New IntPtr(-1)
     End Sub
 
     Private Sub btnSavePWM_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnSavePWM.Click
@@ -77,8 +81,8 @@ Public Class Form1
 
         Dim ok As Boolean = False
 
-        ' Only a failed frequency call stops and reports. The duty, count and mode results are
-        ' overwritten without being checked.
+        ' A failed frequency call stops and reports. A failed duty, count or mode call is reported
+        ' once all three have been sent, and the channel is still read back.
         ok = PWM.SetPWMFrequency(hPort, PAC_IO.PAC_REMOTE_IO(Convert.ToInt16(txtAddress.Text)), chIndex, Convert.ToUInt32(tbHz(chIndex).Text))
 
         If ok = False Then
@@ -93,11 +97,19 @@ Public Class Form1
 
         ok = PWM.SetPWMDuty(hPort, PAC_IO.PAC_REMOTE_IO(Convert.ToInt16(txtAddress.Text)), chIndex, Convert.ToSingle(tbDuty(chIndex).Text))
 
-        ok = PWM.SetPWMPulseCount(hPort, PAC_IO.PAC_REMOTE_IO(Convert.ToInt16(txtAddress.Text)), chIndex, Convert.ToInt32(tbCount(chIndex).Text))
+        ok = PWM.SetPWMPulseCount(hPort, PAC_IO.PAC_REMOTE_IO(Convert.ToInt16(txtAddress.Text)), chIndex, Convert.ToInt32(tbCount(chIndex).Text)) And ok
 
         ' SelectedIndex 0 is "Burst Count" and 1 is "Continuos", matching the designer item order.
         ' It is -1 when nothing is selected.
-        ok = PWM.SetPWMMode(hPort, PAC_IO.PAC_REMOTE_IO(Convert.ToInt16(txtAddress.Text)), chIndex, CType(cboMode(chIndex).SelectedIndex, Int16))
+        ok = PWM.SetPWMMode(hPort, PAC_IO.PAC_REMOTE_IO(Convert.ToInt16(txtAddress.Text)), chIndex, CType(cboMode(chIndex).SelectedIndex, Int16)) And ok
+
+        If ok = False Then
+
+            Dim err As UInt32 = ErrHandling.GetLastError()
+
+            MessageBox.Show(CType(err, PACNET.ErrCode).ToString() + ControlChars.Lf + "Error Code: 0x" + err.ToString("X"))
+
+        End If
 
         ' Reading the channel back makes the boxes show what the module now holds.
         GetPWMConfig(chIndex)
@@ -137,13 +149,22 @@ Public Class Form1
         ' and 7.5 gives "07.5".
         tbDuty(chIndex).Text = String.Format("{0:00.0}", duty)
 
-        ok = PWM.GetPWMPulseCount(hPort, PAC_IO.PAC_REMOTE_IO(Convert.ToInt16(txtAddress.Text)), chIndex, count)
+        ok = PWM.GetPWMPulseCount(hPort, PAC_IO.PAC_REMOTE_IO(Convert.ToInt16(txtAddress.Text)), chIndex, count) And ok
 
         tbCount(chIndex).Text = count.ToString()
 
-        ok = PWM.GetPWMMode(hPort, PAC_IO.PAC_REMOTE_IO(Convert.ToInt16(txtAddress.Text)), chIndex, mode)
+        ok = PWM.GetPWMMode(hPort, PAC_IO.PAC_REMOTE_IO(Convert.ToInt16(txtAddress.Text)), chIndex, mode) And ok
 
         cboMode(chIndex).SelectedIndex = mode
+
+        ' A failed duty, count or mode read leaves a zero in its box: the message tells so.
+        If ok = False Then
+
+            Dim err As UInt32 = ErrHandling.GetLastError()
+
+            MessageBox.Show(CType(err, PACNET.ErrCode).ToString() + ControlChars.Lf + "Error Code: 0x" + err.ToString("X"))
+
+        End If
 
     End Sub
 
@@ -229,6 +250,7 @@ Public Class Form1
                 If statusPWM(i) = 1 Then
                     lbPWM(i).Text = "ON"
                     lbPWM(i).BackColor = Color.Red
+                    pwmStartBit(i) = 1
 
                     ' Clearing the flag makes the CheckStateChanged raised by the next line return
                     ' early. Reading status back therefore never sends a start command.
@@ -241,6 +263,7 @@ Public Class Form1
                 Else
                     lbPWM(i).Text = "OFF"
                     lbPWM(i).BackColor = Color.Gray
+                    pwmStartBit(i) = 0
 
                     Byactivated = False
 

@@ -101,9 +101,9 @@ Public Class Form1Tests
         SetChannel(2, "2000", "7.5", "500", 1)
         Assert.Null(Click("btnPWM2"))
         Assert.Equal({"2000", "07.5", "500", "Continuos"}, {Find("txtHz2").Text, Find("txtDuty2").Text, Find("txtCnt2").Text, Find("cboMode2").Text})
-        ' The module refuses a duty out of range and keeps 7.5; the box shows what it holds.
+        ' The module refuses a duty out of range and keeps 7.5: the error shows, the box what it holds.
         Find("txtDuty2").Text = "150"
-        Assert.Null(Click("btnPWM2"))
+        Assert.Equal("DutyOutOfRange" & vbLf & "Error Code: 0x31", Click("btnPWM2"))
         Assert.Equal("07.5", Find("txtDuty2").Text)
     End Sub
 
@@ -153,12 +153,17 @@ Public Class Form1Tests
         Tick(1)
         Tick(2)
         Threading.Thread.Sleep(50)
+        ' Another program on the port keeps channel 2 running and starts channel 4.
+        PACNET.PWM.SetPWMStart(PACNET.UART.Open("COM17:,9600"), PACNET.PAC_IO.PAC_REMOTE_IO(1), 20)
         sent.GetStringBuilder().Clear()
         Click("btnRead")
         Assert.Equal({"OFF", "ON"}, {Find("pwm1").Text, Find("pwm2").Text})
         Assert.False(CType(Find("ckEnPWM1"), CheckBox).Checked)
         Assert.True(CType(Find("ckEnPWM2"), CheckBox).Checked)
         Assert.DoesNotContain("SetPWMStart", sent.ToString())
+        ' A box ticked after Read sends the flags that Read found: 2, 3 and 4 on, 1 off.
+        Tick(3)
+        Assert.Contains("SetPWMStart(mask 28) -> OK", sent.ToString())
     End Sub
 
     <Fact>
