@@ -197,10 +197,9 @@ Public Class Form1
 
             ' Each channel's start flag becomes bit i of the mask. With channels 0 and 3 started,
             ' the mask is 1 + 8 = 9. All eight set gives 255.
-            pwmDioStatus += CType(CType(pwmStartBit(i) << (i And 7), Byte), Int16)
+            pwmDioStatus += pwmStartBit(i) << i
 
-            ' Only the increment of i matters here. The Max result is discarded.
-            System.Math.Max(System.Threading.Interlocked.Increment(i), i - 1)
+            i += 1
         End While
 
 
@@ -281,7 +280,7 @@ Public Class Form1
                     lbDI(i).BackColor = Color.Gray
                 End If
 
-                System.Math.Max(System.Threading.Interlocked.Increment(i), i - 1)
+                i += 1
             End While
 
 
