@@ -10,7 +10,7 @@ Public Class Form1
     ''' or read from the module, and it is shared by all instances of the form.
     ''' </summary>
     Private Shared pwmStartBit As Byte() = New Byte(7) {}
-    Private Shared Byactivated As Boolean = False
+    Private Shared formActivated As Boolean = False
 
     Private Sub btnOpen_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnOpen.Click
 
@@ -63,7 +63,7 @@ Public Class Form1
 
     Private Sub Form1_Activated(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Activated
         ' EnablePWM does nothing until this flag is set.
-        Byactivated = True
+        formActivated = True
     End Sub
 
     Private Sub ConfigPWMSettings(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnPWM0.Click, btnPWM1.Click, btnPWM2.Click, btnPWM3.Click, btnPWM4.Click, btnPWM5.Click, btnPWM6.Click, btnPWM7.Click
@@ -171,7 +171,7 @@ Public Class Form1
     Private Sub EnablePWM(ByVal sender As Object, ByVal e As System.EventArgs) Handles ckEnPWM0.CheckStateChanged, ckEnPWM1.CheckStateChanged, ckEnPWM2.CheckStateChanged, ckEnPWM3.CheckStateChanged, ckEnPWM4.CheckStateChanged, ckEnPWM5.CheckStateChanged, ckEnPWM6.CheckStateChanged, ckEnPWM7.CheckStateChanged
 
         'Ignore the Form loading.
-        If Byactivated = False Then
+        If formActivated = False Then
             Exit Sub
         End If
 
@@ -182,7 +182,7 @@ Public Class Form1
 
         Dim cb As CheckBox = CType(sender, CheckBox)
 
-        Dim pwmDioStatus As Int16 = 0
+        Dim pwmStartMask As Int16 = 0
 
         If cb.Checked Then
 
@@ -197,7 +197,7 @@ Public Class Form1
 
             ' Each channel's start flag becomes bit i of the mask. With channels 0 and 3 started,
             ' the mask is 1 + 8 = 9. All eight set gives 255.
-            pwmDioStatus += pwmStartBit(i) << i
+            pwmStartMask += pwmStartBit(i) << i
 
             i += 1
         End While
@@ -205,7 +205,7 @@ Public Class Form1
 
         ' The start mask covers all eight channels at once. The remembered flags of the other
         ' channels are sent with the changed one, so they keep their state.
-        ok = PWM.SetPWMStart(hPort, PAC_IO.PAC_REMOTE_IO(Convert.ToInt16(txtAddress.Text)), pwmDioStatus)
+        ok = PWM.SetPWMStart(hPort, PAC_IO.PAC_REMOTE_IO(Convert.ToInt16(txtAddress.Text)), pwmStartMask)
 
 
         If ok = False Then
@@ -223,7 +223,7 @@ Public Class Form1
 
         Dim lbDI As Label() = New Label(7) {lbDI0, lbDI1, lbDI2, lbDI3, lbDI4, lbDI5, lbDI6, lbDI7}
         Dim lbPWM As Label() = New Label(7) {pwm0, pwm1, pwm2, pwm3, pwm4, pwm5, pwm6, pwm7}
-        Dim strCheck As CheckBox() = New CheckBox(7) {ckEnPWM0, ckEnPWM1, ckEnPWM2, ckEnPWM3, ckEnPWM4, ckEnPWM5, ckEnPWM6, ckEnPWM7}
+        Dim ckEnPWM As CheckBox() = New CheckBox(7) {ckEnPWM0, ckEnPWM1, ckEnPWM2, ckEnPWM3, ckEnPWM4, ckEnPWM5, ckEnPWM6, ckEnPWM7}
 
 
         Dim statusPWM() As Byte = New Byte(7) {}
@@ -253,22 +253,22 @@ Public Class Form1
 
                     ' Clearing the flag makes the CheckStateChanged raised by the next line return
                     ' early. Reading status back therefore never sends a start command.
-                    Byactivated = False
+                    formActivated = False
 
-                    strCheck(i).Checked = True
+                    ckEnPWM(i).Checked = True
 
-                    Byactivated = True
+                    formActivated = True
 
                 Else
                     lbPWM(i).Text = "OFF"
                     lbPWM(i).BackColor = Color.Gray
                     pwmStartBit(i) = 0
 
-                    Byactivated = False
+                    formActivated = False
 
-                    strCheck(i).Checked = False
+                    ckEnPWM(i).Checked = False
 
-                    Byactivated = True
+                    formActivated = True
 
                 End If
 

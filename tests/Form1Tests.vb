@@ -9,7 +9,7 @@ Public Class Form1Tests
 
     Public Sub New()
         ' The activation flag and the start flags are shared: start each test as a new program.
-        GetType(Form1).GetField("Byactivated", BindingFlags.NonPublic Or BindingFlags.Static).SetValue(Nothing, False)
+        GetType(Form1).GetField("formActivated", BindingFlags.NonPublic Or BindingFlags.Static).SetValue(Nothing, False)
         Array.Clear(GetType(Form1).GetField("pwmStartBit", BindingFlags.NonPublic Or BindingFlags.Static).GetValue(Nothing), 0, 8)
         Console.SetError(sent)
         form.Show()
