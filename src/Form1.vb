@@ -68,10 +68,9 @@ Public Class Form1
 
     Private Sub ConfigPWMSettings(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnPWM0.Click, btnPWM1.Click, btnPWM2.Click, btnPWM3.Click, btnPWM4.Click, btnPWM5.Click, btnPWM6.Click, btnPWM7.Click
 
-        Dim chIndex As Int16 = 0
         ' The Tag holds the channel number 0 to 7 and indexes the control arrays below. Any other
         ' tag throws.
-        chIndex = Int16.Parse(CType(sender, Button).Tag.ToString())
+        Dim chIndex As Int16 = Int16.Parse(CType(sender, Button).Tag.ToString())
 
         ' The arrays are in channel order, so an index equals the Tag value.
         Dim tbHz As TextBox() = New TextBox(7) {txtHz0, txtHz1, txtHz2, txtHz3, txtHz4, txtHz5, txtHz6, txtHz7}
@@ -175,8 +174,7 @@ Public Class Form1
             Exit Sub
         End If
 
-        Dim chIndex As Int16 = 0
-        chIndex = Int16.Parse(CType(sender, CheckBox).Tag.ToString())
+        Dim chIndex As Int16 = Int16.Parse(CType(sender, CheckBox).Tag.ToString())
 
         Dim ok As Boolean = False
 
