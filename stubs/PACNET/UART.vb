@@ -1,5 +1,5 @@
 ' Stand-in for the PACNET SDK's serial port calls: no real port is opened. A handle stands for
-' the port number that the modules stand-ins of Module.vb are found on.
+' the port number that the module stand-ins of RemoteModule.vb are found on.
 
 Public NotInheritable Class UART
 
